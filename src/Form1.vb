@@ -12,7 +12,6 @@ Public Class CBURTcommunications
 
     Public Const portin As Integer = 6001
     Public Const portout As Integer = 6002
-    Public Const realtimeip As String = "172.31.25.1"
     Public Shared networkstream As System.Net.Sockets.NetworkStream
     Public Shared tcpClient As System.Net.Sockets.TcpClient
     Public Shared clientdata As String
@@ -141,7 +140,7 @@ Public Class CBURTcommunications
         listensocket.BeginAcceptTcpClient(New AsyncCallback(AddressOf AcceptTcp), listensocket)
 
 
-        ipHostInfo = System.Net.Dns.Resolve(realtimeip)
+        ipHostInfo = System.Net.Dns.Resolve(My.Settings.realtimeip)
         ipAddress = ipHostInfo.AddressList(0)
         Dim remoteEP As System.Net.IPEndPoint
         remoteEP = New Net.IPEndPoint(ipAddress, portout)

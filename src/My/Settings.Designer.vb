@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("172.31.25.1")>  _
+        Public ReadOnly Property realtimeip() As String
+            Get
+                Return CType(Me("realtimeip"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
