@@ -55,11 +55,18 @@ Public Class CBURTcommunications
         networkstream = tcpClient.GetStream()
         ReDim buffer(tcpClient.ReceiveBufferSize)
 
-        ' Each inbound connection carries one message; only what this single Read returns is used,
-        ' and the connection is then closed.
-        networkstream.Read(buffer, 0, CInt(tcpClient.ReceiveBufferSize))
-        clientdata = System.Text.Encoding.ASCII.GetString(buffer)
-        clientdata = Left(clientdata, clientdata.IndexOf(CChar(vbLf)))
+        ' Each inbound connection carries one message: it is read up to its LF, or all of it when the
+        ' peer closes without one, and the connection is then closed.
+        Dim bytesRead As Integer = 0
+        Dim count As Integer
+        Do
+            count = networkstream.Read(buffer, bytesRead, CInt(tcpClient.ReceiveBufferSize) - bytesRead)
+            bytesRead += count
+        Loop Until count = 0 OrElse Array.IndexOf(buffer, CByte(10), 0, bytesRead) >= 0 OrElse bytesRead = tcpClient.ReceiveBufferSize
+        clientdata = System.Text.Encoding.ASCII.GetString(buffer, 0, bytesRead)
+        clientdata = clientdata.Split(CChar(vbLf))(0)
+        ' Parsed from this copy: once the listener is re-armed, the next connection sets clientdata.
+        Dim message As String = clientdata
         listeningDone.Set()
         Dim writer As System.IO.StreamWriter
         tcpClient.Close()
@@ -77,7 +84,7 @@ Public Class CBURTcommunications
 
         ' Fields are split on single spaces, so a value cannot contain a space; fields after the
         ' third are ignored.
-        parsedata = clientdata.Split(CChar(" "))
+        parsedata = message.Split(CChar(" "))
         Select Case parsedata(0)
             Case "HELLO_STIM"
                 helloDone.Set()
@@ -87,17 +94,24 @@ Public Class CBURTcommunications
                     Exit Select
                 End If
                 ' The second field must be integer text, e.g. "PARAMETER 7 3.5" stores "3.5" in
-                ' slot 7.
-                parmNum = CInt(parsedata(1))
+                ' slot 7; a message with any other text there is ignored.
+                If Not Integer.TryParse(parsedata(1), parmNum) Then
+                    Exit Select
+                End If
                 If parmNum < 0 OrElse parmNum > UBound(Parameters) Then
                     Exit Select
                 End If
                 Parameters(parmNum) = parsedata(2)
                 ' False overwrites rather than appends, so each file holds only the latest value,
-                ' e.g. c:\temp\parm7.txt.
-                writer = New System.IO.StreamWriter("c:\temp\parm" & parmNum & ".txt", False)
-                writer.WriteLine(parsedata(2))
-                writer.Close()
+                ' e.g. c:\temp\parm7.txt. A file that cannot be written is left as it is; the value
+                ' is stored above all the same.
+                Try
+                    writer = New System.IO.StreamWriter("c:\temp\parm" & parmNum & ".txt", False)
+                    Using writer
+                        writer.WriteLine(parsedata(2))
+                    End Using
+                Catch
+                End Try
         End Select
     End Sub
 

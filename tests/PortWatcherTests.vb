@@ -47,12 +47,33 @@ Public Class PortWatcherFixture
     ' restarts its listener after each read, dropping connections queued meanwhile, so this waits
     ' until the message has been read and the listener has had time to take the next.
     Public Sub SendToProgram(ByVal message As String)
+        SendInPieces(message, message & vbLf)
+    End Sub
+
+    ' Writes the pieces on one connection, 200 ms apart, so that each arrives in a read of its own.
+    Public Sub SendInPieces(ByVal message As String, ByVal ParamArray pieces As String())
         Using client As New TcpClient("127.0.0.1", WindowsApplication1.CBURTcommunications.portin)
-            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(message & vbLf)
-            client.GetStream().Write(data, 0, data.Length)
+            For i As Integer = 0 To pieces.Length - 1
+                If i > 0 Then Threading.Thread.Sleep(200)
+                Dim data As Byte() = Text.Encoding.ASCII.GetBytes(pieces(i))
+                client.GetStream().Write(data, 0, data.Length)
+            Next
         End Using
         WaitFor(Function() WindowsApplication1.CBURTcommunications.clientdata = message)
         Threading.Thread.Sleep(200)
+    End Sub
+
+    ' Runs AcceptTcp on this thread for one message sent to a listener of the test's own: an
+    ' exception that would escape the callback, and end the program, fails the test instead.
+    Public Shared Sub AcceptOnThisThread(ByVal message As String)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim accepting As IAsyncResult = listener.BeginAcceptTcpClient(Nothing, listener)
+        Using client As New TcpClient("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(message & vbLf)
+            client.GetStream().Write(data, 0, data.Length)
+            WindowsApplication1.CBURTcommunications.AcceptTcp(accepting)
+        End Using
     End Sub
 
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
@@ -115,6 +136,22 @@ Public Class PortWatcherTests
     End Sub
 
     <Fact>
+    Public Sub MessageSplitAcrossReadsOrWithoutLineFeedIsTaken()
+        watcher.SendInPieces("PARAMETER 5 2.5", "PARAMETER 5 2.", "5" & vbLf)
+        Assert.Equal("2.5", watcher.Comms.GetParameter(5))
+        watcher.SendInPieces("PARAMETER 6 1.5", "PARAMETER 6 1.5")
+        PortWatcherFixture.WaitFor(Function() FileText(6) = "1.5")
+        Assert.Equal("1.5", watcher.Comms.GetParameter(6))
+    End Sub
+
+    <Fact>
+    Public Sub ValueIsKeptWhenItsFileCannotBeWritten()
+        Directory.CreateDirectory("c:\temp\parm10.txt")
+        PortWatcherFixture.AcceptOnThisThread("PARAMETER 10 kept")
+        Assert.Equal("kept", watcher.Comms.GetParameter(10))
+    End Sub
+
+    <Fact>
     Public Sub SendParameterSendsItToTheRealTimeComputer()
         watcher.Comms.SendParameter("gain", "2")
         Assert.Equal("PARAMETER gain 2" & vbCrLf, watcher.ReadLine())
@@ -122,8 +159,9 @@ Public Class PortWatcherTests
     End Sub
 
     <Fact>
-    Public Sub ShortMessageAndSlotPast256AreIgnoredAndTheNextIsTaken()
+    Public Sub ShortMessageSlotNotANumberAndSlotPast256AreIgnoredAndTheNextIsTaken()
         watcher.SendToProgram("PARAMETER 9")
+        PortWatcherFixture.AcceptOnThisThread("PARAMETER x 1")
         watcher.SendToProgram("PARAMETER 257 1")
         watcher.SendToProgram("PARAMETER 256 last")
         PortWatcherFixture.WaitFor(Function() FileText(256) = "last")
