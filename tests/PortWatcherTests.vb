@@ -138,6 +138,7 @@ Public Class PortWatcherTests
     <Fact>
     Public Sub MessageSplitAcrossReadsOrWithoutLineFeedIsTaken()
         watcher.SendInPieces("PARAMETER 5 2.5", "PARAMETER 5 2.", "5" & vbLf)
+        PortWatcherFixture.WaitFor(Function() FileText(5) = "2.5")
         Assert.Equal("2.5", watcher.Comms.GetParameter(5))
         watcher.SendInPieces("PARAMETER 6 1.5", "PARAMETER 6 1.5")
         PortWatcherFixture.WaitFor(Function() FileText(6) = "1.5")
