@@ -60,7 +60,7 @@ Public Class CBURTcommunications
         Dim bytesRead As Integer = 0
         Dim count As Integer
         Do
-            count = networkstream.Read(buffer, bytesRead, CInt(tcpClient.ReceiveBufferSize) - bytesRead)
+            count = networkstream.Read(buffer, bytesRead, tcpClient.ReceiveBufferSize - bytesRead)
             bytesRead += count
         Loop Until count = 0 OrElse Array.IndexOf(buffer, CByte(10), 0, bytesRead) >= 0 OrElse bytesRead = tcpClient.ReceiveBufferSize
         clientdata = System.Text.Encoding.ASCII.GetString(buffer, 0, bytesRead)
