@@ -137,7 +137,7 @@ Public Class CBURTcommunications
         ' Complete sending the data to the remote device.
         bytesSent = client.EndSend(ar)
         sendDone.Set()
-    End Sub 'SendCallback ------ END Sub
+    End Sub 'SendCallback
     Public Sub New()
         Dim ipAddress As Net.IPAddress
         Dim ipHostInfo As System.Net.IPHostEntry
